@@ -384,7 +384,7 @@ Public Class Setup
                         Next
 
                         sfxDownloadFileName = String.Format("{0}___{1}___{2}.exe", versionNumber, buildNumber, archiveName)
-                        Dim sfxOutFullFileName As String = String.Format("{0}\{1}", sfxFinalDirectoryInfo.FullName, sfxDownloadFileName)
+                        Dim sfxOutFullFileName As String = IO.Path.Combine(sfxFinalDirectoryInfo.FullName, sfxDownloadFileName)
 
                         Dim fi = New IO.FileInfo(sfxOutFullFileName)
                         If fi.Exists Then
