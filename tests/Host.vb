@@ -12,7 +12,8 @@ Public MustInherit Class Host
     Protected Shared ReadOnly AppDataFolder As String = "C:\NinjaAutoprovAppData\"
 
     Public Sub New()
-        ' Read before the HttpContext is set, the settings come from tests/App.config.
+        ' Read before the HttpContext is set, so that Mono takes the settings from tests/App.config
+        ' rather than looking for a Web.config.
         HelpersAutoprov.Config.GetConfig(False)
         Environment.CurrentDirectory = WorkFolder
         AppDomain.CurrentDomain.SetData(".appPath", WorkFolder)
