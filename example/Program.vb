@@ -1,7 +1,7 @@
 ' Plays the web application's part for the library, and no more: the current folder is the web
 ' application's physical path (lay it out with stubs/layout.sh), Example.exe.config is its config
 ' file, and the command line gives what the web application would pass to Setup.BuildPhoneSfx.
-' Usage: Example.exe schemeGUID aprFile paramsFile templatePath templateVersion NotSet|EXE|MSI [sign]
+' Usage: Example.exe schemeGUID aprFile paramsFile templatePath templateVersion NotSet|EXE|MSI|ZIP [sign]
 ' The build is not branded; BrandFileName in the params file names the setup and the download.
 Module Program
 

@@ -325,7 +325,7 @@ Public Class Setup
                 Dim productName As String = compilerParams.Find(Function(x) x.ParamLong = colon & "BrandDesktop").Value
                 Dim softwareNameWithVersion As String = String.Format("{0} {1}", productName, versionNumber)
 
-                'BEGIN EXE or MSI
+                'BEGIN EXE, MSI or ZIP
                 If bufferOutputType > OutputSotwareType.NotSet Then
 
                     downloadFileName = sfxDownloadFileName
@@ -355,6 +355,13 @@ Public Class Setup
                                 downloadFileName = sfxMsiFileName
                                 buffSoftware = InOut.FileToByteArray(err, msiFilePath)
                             End If
+                        ElseIf bufferOutputType = OutputSotwareType.ZIP Then
+                            ' The signed EXE is packed alone into a zip archive of the same base
+                            ' name.
+                            Dim zip As New Chilkat.Zip
+                            zip.AppendOneFileOrDir(sfxFilePath, False)
+                            downloadFileName = String.Format("{0}.zip", archiveName)
+                            buffSoftware = zip.WriteToMemory()
                         End If
 
                         InOut.DeleteDirectory(sfxTempDir)
@@ -577,6 +584,9 @@ Public Class Setup
 
             p.StartInfo = o
             Dim started = p.Start()
+            ' Both streams are drained while it runs, so the patcher cannot stall on a full pipe.
+            p.BeginOutputReadLine()
+            p.BeginErrorReadLine()
             ' This waits for the patcher to exit, so signing afterwards sees the patched file.
             p.WaitForExit()
 
@@ -654,10 +664,11 @@ Public Class Setup
             cmd.StartInfo = cmdStartInfo
             started = cmd.Start()
 
-            ' Output is read to the end before WaitForExit, so the child cannot stall on a full
-            ' output pipe.
+            ' Both streams are read to the end before WaitForExit, the error stream alongside, so
+            ' the child cannot stall on a full pipe.
+            Dim pError = cmd.StandardError.ReadToEndAsync()
             pOutput = cmd.StandardOutput
-            nSerifeBitmedi = pOutput.ReadToEnd()
+            nSerifeBitmedi = pOutput.ReadToEnd() & pError.Result
 
             pOutput.Dispose()
             pOutput.Close()

@@ -26,6 +26,11 @@ Public Class BuildPhoneSfxTests
         Assert.Equal(String.Join(Environment.NewLine, {"", "[Brand]", "", "AppIDBrand={ABC-123}", "Brand=My ""X""", "BrandSetup=", "BrandDesktop=My Phone", "DelBrandDesktop=", "BrandFileName=Brand", "BrandMutex=", "ShowLicForm=", "ShowCustomForm1=", "ShowBuildForm="}), packed("setup.ini"))
         Assert.Equal("Brand.exe", SfxSetting(exe, "AutoRun"))
         Assert.Equal("%TMP%\Brand\", SfxSetting(exe, "ExeUnzipDir"))
+
+        Dim zipped = Entries(Build(err, downloadFileName, msiCreated, Setup.OutputSotwareType.ZIP, NewScheme("a.txt"), BrandParams)).Single()
+        Assert.Equal("Download.zip", downloadFileName)
+        Assert.Equal("Download.exe", zipped.Key)
+        Assert.Contains(vbCrLf & "FileVersion=8.5.0.8.5.0.12", zipped.Value)
     End Sub
 
     <Fact>

@@ -53,11 +53,25 @@ Public Class Zip
             "AutoRun=" & AutoRun, "AutoRunParams=" & AutoRunParams, "ExeUnzipDir=" & ExeUnzipDir,
             "ExeIconFile=" & ExeIconFile, "OemCodePage=" & OemCodePage})
 
-        Using archive As New IO.Compression.ZipArchive(IO.File.Create(path), IO.Compression.ZipArchiveMode.Create)
-            For Each entry In entries.Concat({New KeyValuePair(Of String, Func(Of Byte()))(SettingsEntryName, Function() Text.Encoding.UTF8.GetBytes(settings))})
+        Write(IO.File.Create(path), entries.Concat({New KeyValuePair(Of String, Func(Of Byte()))(SettingsEntryName, Function() Text.Encoding.UTF8.GetBytes(settings))}))
+    End Sub
+
+    ''' <summary>
+    ''' Gives the appended entries as a plain zip archive, without the self-extractor's settings.
+    ''' </summary>
+    Public Function WriteToMemory() As Byte()
+        Dim stream As New IO.MemoryStream()
+        Write(stream, entries)
+        Return stream.ToArray()
+    End Function
+
+    ' Writes the entries as a zip archive into stream and closes it.
+    Private Shared Sub Write(ByVal stream As IO.Stream, ByVal items As IEnumerable(Of KeyValuePair(Of String, Func(Of Byte()))))
+        Using archive As New IO.Compression.ZipArchive(stream, IO.Compression.ZipArchiveMode.Create)
+            For Each entry In items
                 Dim bytes As Byte() = entry.Value.Invoke()
-                Using stream = archive.CreateEntry(entry.Key).Open()
-                    stream.Write(bytes, 0, bytes.Length)
+                Using entryStream = archive.CreateEntry(entry.Key).Open()
+                    entryStream.Write(bytes, 0, bytes.Length)
                 End Using
             Next
         End Using

@@ -47,7 +47,7 @@ Module Program
         Dim certificate As String = args(Array.IndexOf(args, "/f") + 1)
         Dim fileToSign As String = args(args.Length - 1)
         If Not IO.File.Exists(certificate) Then
-            Console.WriteLine("SignTool Error: The file {0} could not be found as a certificate.", certificate)
+            Console.Error.WriteLine("SignTool Error: The file {0} could not be found as a certificate.", certificate)
             Return 1
         End If
         Using sha = Security.Cryptography.SHA256.Create()
