@@ -653,7 +653,7 @@ Public Class Setup
             Dim cmd As New Process()
             Dim cmdStartInfo As New ProcessStartInfo
             Dim pOutput As IO.StreamReader
-            Dim nSerifeBitmedi As String
+            Dim processResponse As String
 
             cmdStartInfo.FileName = processPath
             cmdStartInfo.Arguments = processArgs
@@ -668,7 +668,7 @@ Public Class Setup
             ' the child cannot stall on a full pipe.
             Dim pError = cmd.StandardError.ReadToEndAsync()
             pOutput = cmd.StandardOutput
-            nSerifeBitmedi = pOutput.ReadToEnd() & pError.Result
+            processResponse = pOutput.ReadToEnd() & pError.Result
 
             pOutput.Dispose()
             pOutput.Close()
@@ -678,7 +678,7 @@ Public Class Setup
             cmd.Dispose()
             cmd.Close()
 
-            outMessage = String.Format("Process started: {0}, process response: {1}", started.ToString().ToLower(), nSerifeBitmedi)
+            outMessage = String.Format("Process started: {0}, process response: {1}", started.ToString().ToLower(), processResponse)
 
         Catch ex As Exception
             outMessage = ex.Message
