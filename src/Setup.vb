@@ -111,27 +111,27 @@ Public Class Setup
                 sfx.AppendData(sfxAPRFileName, buffAPR)
 
                 ' This is the key prefix shared by every compiler param; ParamShort drops it.
-                Const colon As String = "\CompilerValue\"
+                Const paramPrefix As String = "\CompilerValue\"
 
                 Dim compilerParams = New List(Of CompilerParam)()
                 ' List order sets the order of keys in setup.ini and of switches on the command
                 ' line.
-                compilerParams.Add(New CompilerParam() With {.ForNonBrand = False, .ForIniFile = True, .ParamLong = colon & "AppIDBrand"})
-                compilerParams.Add(New CompilerParam() With {.ForNonBrand = True, .ForIniFile = True, .ParamLong = colon & "Brand"})
-                compilerParams.Add(New CompilerParam() With {.ForNonBrand = True, .ForIniFile = True, .ParamLong = colon & "BrandSetup"})
-                compilerParams.Add(New CompilerParam() With {.ForNonBrand = True, .ForIniFile = True, .ParamLong = colon & "BrandDesktop"})
-                compilerParams.Add(New CompilerParam() With {.ForNonBrand = True, .ForIniFile = True, .ParamLong = colon & "DelBrandDesktop"})
-                compilerParams.Add(New CompilerParam() With {.ForNonBrand = True, .ForIniFile = True, .ParamLong = colon & "BrandFileName"})
-                compilerParams.Add(New CompilerParam() With {.ForNonBrand = False, .ForIniFile = True, .ParamLong = colon & "BrandMutex"})
-                compilerParams.Add(New CompilerParam() With {.ForNonBrand = False, .ForIniFile = False, .ParamLong = colon & "CheckLic"})
-                compilerParams.Add(New CompilerParam() With {.ForNonBrand = True, .ForIniFile = False, .ParamLong = colon & "CTIChecked"})
-                compilerParams.Add(New CompilerParam() With {.ForNonBrand = True, .ForIniFile = False, .ParamLong = colon & "Dir"})
-                compilerParams.Add(New CompilerParam() With {.ForNonBrand = True, .ForIniFile = False, .ParamLong = colon & "OTL"})
-                compilerParams.Add(New CompilerParam() With {.ForNonBrand = True, .ForIniFile = True, .ParamLong = colon & "ShowLicForm"})
-                compilerParams.Add(New CompilerParam() With {.ForNonBrand = True, .ForIniFile = True, .ParamLong = colon & "ShowCustomForm1"})
-                compilerParams.Add(New CompilerParam() With {.ForNonBrand = True, .ForIniFile = True, .ParamLong = colon & "ShowBuildForm"})
-                compilerParams.Add(New CompilerParam() With {.ForNonBrand = True, .ForIniFile = False, .ParamLong = colon & "StartSoft"})
-                compilerParams.Add(New CompilerParam() With {.ForNonBrand = True, .ForIniFile = False, .ParamLong = colon & "TAPI"})
+                compilerParams.Add(New CompilerParam() With {.ForNonBrand = False, .ForIniFile = True, .ParamLong = paramPrefix & "AppIDBrand"})
+                compilerParams.Add(New CompilerParam() With {.ForNonBrand = True, .ForIniFile = True, .ParamLong = paramPrefix & "Brand"})
+                compilerParams.Add(New CompilerParam() With {.ForNonBrand = True, .ForIniFile = True, .ParamLong = paramPrefix & "BrandSetup"})
+                compilerParams.Add(New CompilerParam() With {.ForNonBrand = True, .ForIniFile = True, .ParamLong = paramPrefix & "BrandDesktop"})
+                compilerParams.Add(New CompilerParam() With {.ForNonBrand = True, .ForIniFile = True, .ParamLong = paramPrefix & "DelBrandDesktop"})
+                compilerParams.Add(New CompilerParam() With {.ForNonBrand = True, .ForIniFile = True, .ParamLong = paramPrefix & "BrandFileName"})
+                compilerParams.Add(New CompilerParam() With {.ForNonBrand = False, .ForIniFile = True, .ParamLong = paramPrefix & "BrandMutex"})
+                compilerParams.Add(New CompilerParam() With {.ForNonBrand = False, .ForIniFile = False, .ParamLong = paramPrefix & "CheckLic"})
+                compilerParams.Add(New CompilerParam() With {.ForNonBrand = True, .ForIniFile = False, .ParamLong = paramPrefix & "CTIChecked"})
+                compilerParams.Add(New CompilerParam() With {.ForNonBrand = True, .ForIniFile = False, .ParamLong = paramPrefix & "Dir"})
+                compilerParams.Add(New CompilerParam() With {.ForNonBrand = True, .ForIniFile = False, .ParamLong = paramPrefix & "OTL"})
+                compilerParams.Add(New CompilerParam() With {.ForNonBrand = True, .ForIniFile = True, .ParamLong = paramPrefix & "ShowLicForm"})
+                compilerParams.Add(New CompilerParam() With {.ForNonBrand = True, .ForIniFile = True, .ParamLong = paramPrefix & "ShowCustomForm1"})
+                compilerParams.Add(New CompilerParam() With {.ForNonBrand = True, .ForIniFile = True, .ParamLong = paramPrefix & "ShowBuildForm"})
+                compilerParams.Add(New CompilerParam() With {.ForNonBrand = True, .ForIniFile = False, .ParamLong = paramPrefix & "StartSoft"})
+                compilerParams.Add(New CompilerParam() With {.ForNonBrand = True, .ForIniFile = False, .ParamLong = paramPrefix & "TAPI"})
 
                 ' This fills both ParamShort and Value, so it must run before either is read
                 ' below.
@@ -139,7 +139,7 @@ Public Class Setup
 
                 ' This takes the AppIDBrand value with its braces removed, e.g. "{ABC-123}"
                 ' becomes "ABC-123". It is later passed to BuildMSI as appId.
-                Dim BrandMutex = compilerParams.Find(Function(x) x.ParamLong = colon & "AppIDBrand").Value
+                Dim BrandMutex = compilerParams.Find(Function(x) x.ParamLong = paramPrefix & "AppIDBrand").Value
                 'we need to reformat BrandMutex, since this value is send to app config, not installed
                 BrandMutex = Replace(Replace(BrandMutex, "{", ""), "}", "")
                 'END -NOT Template compiler params
@@ -281,10 +281,10 @@ Public Class Setup
 
                 ' AppIDBrand and BrandMutex are not ForNonBrand. For non-branded builds they reach
                 ' the command line only here, derived from schemeGUID.
-                If Not (isBrand) And (compilerParams.Find(Function(x) x.ParamLong = colon & "BrandFileName").Value > "") Then
+                If Not (isBrand) And (compilerParams.Find(Function(x) x.ParamLong = paramPrefix & "BrandFileName").Value > "") Then
                     'sorry, but we need to do this, since we are using tech directly
-                    Dim strAppIDBrand As String = colon & "AppIDBrand"
-                    Dim strBrandMutex As String = colon & "BrandMutex"
+                    Dim strAppIDBrand As String = paramPrefix & "AppIDBrand"
+                    Dim strBrandMutex As String = paramPrefix & "BrandMutex"
 
                     ' Both names are fixed keys, so these lines always leave "AppIDBrand" and
                     ' "BrandMutex".
@@ -322,7 +322,7 @@ Public Class Setup
                 End If
 
                 ' BrandDesktop serves as the product name for both version stamping and the MSI.
-                Dim productName As String = compilerParams.Find(Function(x) x.ParamLong = colon & "BrandDesktop").Value
+                Dim productName As String = compilerParams.Find(Function(x) x.ParamLong = paramPrefix & "BrandDesktop").Value
                 Dim softwareNameWithVersion As String = String.Format("{0} {1}", productName, versionNumber)
 
                 'BEGIN EXE, MSI or ZIP
