@@ -139,9 +139,9 @@ Public Class Setup
 
                 ' This takes the AppIDBrand value with its braces removed, e.g. "{ABC-123}"
                 ' becomes "ABC-123". It is later passed to BuildMSI as appId.
-                Dim BrandMutex = compilerParams.Find(Function(x) x.ParamLong = paramPrefix & "AppIDBrand").Value
-                'we need to reformat BrandMutex, since this value is send to app config, not installed
-                BrandMutex = Replace(Replace(BrandMutex, "{", ""), "}", "")
+                Dim appIDBrand = compilerParams.Find(Function(x) x.ParamLong = paramPrefix & "AppIDBrand").Value
+                'we need to reformat appIDBrand, since this value is send to app config, not installed
+                appIDBrand = Replace(Replace(appIDBrand, "{", ""), "}", "")
                 'END -NOT Template compiler params
 
                 'APR package for versions NinjaClientSetup.exe - 8.5.0 only
@@ -349,7 +349,7 @@ Public Class Setup
                                 err = "Cannot create MSI pack for versions below 8.5.0...!"
                             Else
                                 Dim msiFilePath As String = ""
-                                msiCreated = BuildMSI(err, msiFilePath, sfxFilePath, BrandMutex, softwareNameWithVersion, doSignSoftware)
+                                msiCreated = BuildMSI(err, msiFilePath, sfxFilePath, appIDBrand, softwareNameWithVersion, doSignSoftware)
                                 ' This replaces the .exe name set above, so the caller gets the
                                 ' .msi name.
                                 downloadFileName = sfxMsiFileName
@@ -412,7 +412,7 @@ Public Class Setup
                             Dim msiFilePath As String = ""
                             ' The MSI lands beside the EXE with the same base name. The path
                             ' output is not used here.
-                            msiCreated = BuildMSI(err, "", sfxOutFullFileName, DirectCast(BrandMutex, String), softwareNameWithVersion, doSignSoftware)
+                            msiCreated = BuildMSI(err, "", sfxOutFullFileName, DirectCast(appIDBrand, String), softwareNameWithVersion, doSignSoftware)
                         End If
                     End If
                 End If
