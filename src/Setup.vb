@@ -168,8 +168,8 @@ Public Class Setup
                 'BEGIN files to zip
                 Dim fileBuffers = HelpersAutoprov.Queries.DB.Files.GetFiles(schemeGUID, True)
 
-                For Each ExeFile In fileBuffers
-                    sfx.AppendData(ExeFile.FileName, ExeFile.FileBytes)
+                For Each accountFile In fileBuffers
+                    sfx.AppendData(accountFile.FileName, accountFile.FileBytes)
                 Next
 
                 'IF THERE IS AN .ICO FILE IN THE ACCOUNT USE IT AS ICON FOR  Software INSTALLER
@@ -183,8 +183,8 @@ Public Class Setup
                     sfxIconFileName = iconFileName
 
                     'AGIAN IT SHOULD BE A STUPID BUG FILEEXISTS FUNCTION 
-                    Dim iconBuffer As String = ""
-                    Dim bytesIcon As Byte() = InOut.FileToByteArray(iconBuffer, iconFileName)
+                    Dim iconErr As String = ""
+                    Dim bytesIcon As Byte() = InOut.FileToByteArray(iconErr, iconFileName)
                     If bytesIcon IsNot Nothing Then
                         If bytesIcon.Length > 0 Then
                             ' The default icon is packed only when it was read with at least one
@@ -196,8 +196,8 @@ Public Class Setup
                     ' ExeIconFile needs the icon as a file. It lives in sfxPath, which is deleted
                     ' only after the archive is written.
                     sfxIconFileName = IO.Path.Combine(sfxPath, sfxIcon.FileName)
-                    Dim iconBuffer As String = ""
-                    InOut.BytesToFile(iconBuffer, sfxIcon.FileBytes, sfxIconFileName)
+                    Dim iconErr As String = ""
+                    InOut.BytesToFile(iconErr, sfxIcon.FileBytes, sfxIconFileName)
                 End If
 
                 'sets parameters for exe compression
