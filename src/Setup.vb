@@ -409,10 +409,9 @@ Public Class Setup
                         If doSignSoftware Then SignSoftware(sfxOutFullFileName)
 
                         If softwareTemplateVersion >= 8005000 Then
-                            Dim msiFilePath As String = ""
                             ' The MSI lands beside the EXE with the same base name. The path
                             ' output is not used here.
-                            msiCreated = BuildMSI(err, "", sfxOutFullFileName, DirectCast(appIDBrand, String), softwareNameWithVersion, doSignSoftware)
+                            msiCreated = BuildMSI(err, "", sfxOutFullFileName, appIDBrand, softwareNameWithVersion, doSignSoftware)
                         End If
                     End If
                 End If
@@ -583,7 +582,7 @@ Public Class Setup
             o.RedirectStandardError = True
 
             p.StartInfo = o
-            Dim started = p.Start()
+            p.Start()
             ' Both streams are drained while it runs, so the patcher cannot stall on a full pipe.
             p.BeginOutputReadLine()
             p.BeginErrorReadLine()
